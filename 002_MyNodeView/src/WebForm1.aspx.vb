@@ -1,6 +1,6 @@
 Option Explicit On
 Imports System.Web.UI
-Imports DranoNix
+Imports FunkeLab
 
 Public Class WebForm1
 	Inherits System.Web.UI.Page
@@ -10,13 +10,13 @@ Public Class WebForm1
 	<System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
 	End Sub
-	Protected WithEvents MyTreeView1 As DranoNix.MyTreeView
+	Protected WithEvents MyTreeView1 As FunkeLab.MyTreeView
 	Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
 		'CODEGEN: This method call is required by the Web Form Designer
 		'Do not modify it using the code editor.
 		InitializeComponent()
 	End Sub
-    Protected WithEvents Mytreeview2 As DranoNix.MyTreeView
+    Protected WithEvents Mytreeview2 As FunkeLab.MyTreeView
 
 #End Region
 
@@ -30,7 +30,7 @@ Public Class WebForm1
         ' with Doc31 and Doc32 nested under alphaFolder1.
         If Not (Page.IsPostBack) Then
             ' Lets fill the MyTree.Items collection with MyTreeViewItems.
-            DranoNix.MyTreeView.ImagesFolder = ""
+            FunkeLab.MyTreeView.ImagesFolder = ""
             ' The single As clause gives all five variables the type MyTreeViewItem.
             Dim i1, i2, i3, i31, i32 As MyTreeViewItem
             i1 = New MyTreeViewItem
@@ -58,7 +58,7 @@ Public Class WebForm1
 
     End Sub
 
-    Private Sub MyTreeView1_OnNodeLoadOnDemand(ByRef Item As DranoNix.MyTreeViewItem) Handles MyTreeView1.OnNodeLoadOnDemand
+    Private Sub MyTreeView1_OnNodeLoadOnDemand(ByRef Item As FunkeLab.MyTreeViewItem) Handles MyTreeView1.OnNodeLoadOnDemand
         ' The count check means a node whose children are already loaded gets no further node when
         ' expanded again.
         If Item.Items.Count = 0 Then
