@@ -414,7 +414,8 @@ namespace Obsatra.WP
                     try
                     {
                         list = this.Web.Lists[this.docLibName];
-                        list.Permissions.CheckPermissions(SPRights.Read);
+                        if (list != null)
+                            list.Permissions.CheckPermissions(SPRights.Read);
                     }
                     catch (UnauthorizedAccessException)
                     {
@@ -685,6 +686,8 @@ namespace Obsatra.WP
                 else
                     ExecFolderdepth(oTreeItem, 0);
             }
+            else
+                ExecFolderdepth(oTreeItem, 0);
         }
 
         private void ExecFolderdepth(MyTreeViewItem oTreeItem, int pDepthLevel)

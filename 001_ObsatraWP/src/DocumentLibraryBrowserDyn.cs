@@ -8,7 +8,6 @@ using Microsoft.SharePoint;
 using Microsoft.SharePoint.WebPartPages;
 using Microsoft.SharePoint.Utilities;
 using Microsoft.SharePoint.WebControls;
-using Microsoft.SharePoint.Security;
 using System.IO;
 
 using Obsatra.WP.Utility;
@@ -742,7 +741,8 @@ namespace Obsatra.WP
                 try
                 {
                     docLibSp = Web.Lists[docLibName];
-                    docLibSp.Permissions.CheckPermissions(SPRights.ViewListItems);
+                    if (docLibSp != null)
+                        docLibSp.Permissions.CheckPermissions(SPRights.ViewListItems);
                 }
                 catch (System.UnauthorizedAccessException)
                 {

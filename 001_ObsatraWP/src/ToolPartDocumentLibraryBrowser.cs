@@ -7,6 +7,7 @@ using System.Xml.Serialization;
 using Microsoft.SharePoint;
 using Microsoft.SharePoint.WebControls;
 using Microsoft.SharePoint.WebPartPages;
+using WebPart = Microsoft.SharePoint.WebPartPages.WebPart;
 using System.Collections;
 using System.Resources;
 
