@@ -3,7 +3,7 @@
 <%@ Register TagPrefix="sp" Namespace="Microsoft.SharePoint.WebPartPages" Assembly="Microsoft.SharePoint" %>
 <%@ Register TagPrefix="spc" Namespace="Microsoft.SharePoint.WebPartPages.Communication" Assembly="Microsoft.SharePoint" %>
 <html>
-<head><title>Example page</title></head>
+<head><meta http-equiv="Content-Type" content="text/html; charset=utf-8" /><title>Example page</title></head>
 <body>
   <form id="Form1" runat="server">
     <sp:ToolPane id="ToolPane" runat="server" />

@@ -2,7 +2,7 @@
 <%@ Register TagPrefix="obs" Namespace="Obsatra.WP" Assembly="Obsatra.WP" %>
 <%@ Register TagPrefix="sp" Namespace="Microsoft.SharePoint.WebPartPages" Assembly="Microsoft.SharePoint" %>
 <html>
-<head><title>Browsers without a readable library</title></head>
+<head><meta http-equiv="Content-Type" content="text/html; charset=utf-8" /><title>Browsers without a readable library</title></head>
 <body>
   <form id="Form1" runat="server">
     <sp:ToolPane id="ToolPane" runat="server" />

@@ -11,7 +11,13 @@ public class BrowserPage
     private readonly HttpClient client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() });
     public string Html = "";
 
-    public BrowserPage(string path) { Html = client.GetStringAsync(Site + path).Result; }
+    public BrowserPage(string path) { Get(path); }
+
+    public BrowserPage Get(string path)
+    {
+        Html = client.GetStringAsync(Site + path).Result;
+        return this;
+    }
 
     /// <summary>Submits the form to its action, or to the URL a script posts it to.</summary>
     public BrowserPage Submit(Dictionary<string, string>? changes = null, string? action = null)
