@@ -432,6 +432,7 @@ namespace Obsatra.WP
                         ConnValueStore = string.Empty;
 						urlWeb = string.Empty;
                         displayError("This site url is incorrect for the Multi Treeview WebPart", "Please, choose a correct adress of a SharePoint web Site" + "\n\n" + ex.ToString());
+                        return;
                     }
 
                 }
