@@ -108,8 +108,6 @@ namespace Microsoft.SharePoint
 
     public class SPList
     {
-        private readonly XElement element;
-        public SPWeb ParentWeb { get; private set; }
         public Guid ID { get; private set; }
         public string Title { get; private set; }
         public SPListTemplateType BaseTemplate { get; private set; }
@@ -120,8 +118,6 @@ namespace Microsoft.SharePoint
 
         internal SPList(SPWeb web, XElement list)
         {
-            element = list;
-            ParentWeb = web;
             ID = new Guid((string)list.Attribute("ID"));
             Title = (string)list.Attribute("Title");
             BaseTemplate = (SPListTemplateType)Enum.Parse(typeof(SPListTemplateType), (string)list.Attribute("Template"));

@@ -13,7 +13,7 @@ using Microsoft.SharePoint.WebPartPages.Communication;
 namespace Microsoft.SharePoint.WebPartPages
 {
     public enum Storage { None, Personal, Shared }
-    public enum FrameType { Default, None, Standard, TitleBarOnly }
+    public enum FrameType { Default, TitleBarOnly }
     public enum FrameState { Normal, Minimized }
 
     [AttributeUsage(AttributeTargets.Property)]
@@ -260,7 +260,7 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
 
 namespace Microsoft.SharePoint.WebPartPages.Communication
 {
-    public enum ConnectionRunAt { None, Server, Client, ServerAndClient }
+    public enum ConnectionRunAt { Server, Client }
 
     public class InitEventArgs : EventArgs { }
 
