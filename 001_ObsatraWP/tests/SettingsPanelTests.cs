@@ -24,15 +24,24 @@ public class SettingsPanelTests
         Assert.DoesNotContain("(6)", tree);
     }
 
-    [Fact]
-    public void ChangingTheLanguageRelabelsThePanel()
+    [Theory]
+    [InlineData("DocBrowser", "<h3>Document Library Browser")]
+    [InlineData("DocBrowserDyn", "<h3>Dynamic Document Library Browser")]
+    public void ChangingTheLanguageRelabelsThePanelAndLasts(string id, string heading)
     {
-        var page = Choose(OpenPanel("DocBrowser"), "FR");
+        var page = Choose(OpenPanel(id), "FR");
         Assert.Contains("<legend>Param&#232;tres</legend>", page.Html);
+        page = Choose(page, "Old Reports");
         Assert.Contains(">Masquer les fichiers</label>", page.Html);
+        Assert.Contains("<option selected=\"selected\" value=\"6c4f0e35-8d2a-4b97-c3e1-9a5b7d2f4c39\">All Documents (default view)</option>", page.Html);
         page = Choose(page, "GE");
         Assert.Contains(">Dateien ausblenden</label>", page.Html);
         Assert.Contains("<span>Dokumentbibliothek wählen</span>", page.Html);
+        page = Choose(page, "US");
+        Assert.Contains(">Hide the files</label>", page.Html);
+        Assert.DoesNotContain("Error", page.Html);
+        string tree = page.Submit(new() { ["ToolPane$Apply"] = "Apply" }).Part(heading);
+        Assert.Contains(">Old Reports (1)</a>", tree);
     }
 
     [Fact]

@@ -200,7 +200,8 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
     /// <summary>
     /// The tool pane: shows the tool parts of the part that MSOTlPn_ShowToolPane names; Apply
     /// calls each ApplyChanges and keeps the part's values for the session, Cancel each
-    /// CancelChanges.
+    /// CancelChanges. While the pane shows a part, what its tool parts write to it at once is
+    /// kept too, once the postback's events have run.
     /// </summary>
     public class ToolPane : Control, INamingContainer
     {
@@ -212,6 +213,7 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
         protected override void OnInit(EventArgs e)
         {
             Context.Items[typeof(ToolPane)] = this;
+            Page.LoadComplete += delegate { if (SelectedWebPart != null) SelectedWebPart.SaveProperties(); };
             base.OnInit(e);
         }
 
