@@ -16,7 +16,7 @@
     <h3>List view</h3>
     <sp:ListViewWebPart id="SharedDocumentsView" runat="server" Title="Shared Documents"
       ListName="{7D3C1B52-52C4-4B9E-9A41-0C6D3F5E8A11}" ViewGuid="{0B1F7A2E-3C4D-4E5F-8A9B-1C2D3E4F5A61}" />
-    <h3>Cell provider and consumer</h3>
+    <h3>Cell provider and consumer <a href="javascript:MSOTlPn_ShowToolPane(1,'Consumer');">Modify</a></h3>
     <asp:TextBox id="CellProvider" runat="server" /> <asp:Button id="Send" runat="server" Text="Send" />
     <obs:ConsumerWebPart1 id="Consumer" runat="server" />
     <spc:SPWebPartConnection runat="server" ConsumerID="Consumer" ProviderID="CellProvider" />

@@ -92,10 +92,12 @@ public class BrowserTests
     }
 
     [Fact]
-    public void ConsumerShowsTheConnectedCellEncoded()
+    public void ConsumerShowsItsTextOrTheConnectedCellEncoded()
     {
-        var page = new BrowserPage("/Default.aspx");
+        var page = Apply(new BrowserPage("/Default.aspx"), "Consumer", new() { ["ToolPane$ctl01$Text"] = "<i>Mine</i>" });
+        Assert.Contains("&lt;i&gt;Mine&lt;/i&gt;", page.Part("<h3>Cell provider and consumer"));
         page.Submit(new() { ["CellProvider"] = "<b>R&D</b>", ["Send"] = "Send" });
         Assert.Contains("&lt;b&gt;R&amp;D&lt;/b&gt;", page.Part("<h3>Cell provider and consumer"));
+        Assert.DoesNotContain("Mine", page.Part("<h3>Cell provider and consumer"));
     }
 }

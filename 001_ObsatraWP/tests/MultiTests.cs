@@ -46,6 +46,15 @@ public class MultiTests
     }
 
     [Fact]
+    public void ColumnNumberThatIsNotANumberIsRefused()
+    {
+        var page = Apply(new() { ["RepeatCol"] = "x" });
+        Assert.Contains("Column number : this value is not valid", page.Html);
+        Assert.Contains("id=\"MSOTlPn_SelectedWpId\" value=\"Multi\"", page.Html);
+        Assert.Single(Regex.Matches(page.Part(Multi), "<tr>"));
+    }
+
+    [Fact]
     public void WebIsChosenBySettingQueryStringOrConnectedCell()
     {
         string team = BrowserPage.Site + "/sites/team";

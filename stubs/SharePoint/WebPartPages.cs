@@ -50,7 +50,7 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
             get { ToolPane pane = ToolPane.Current; return pane != null && pane.SelectedWebPart == this; }
         }
 
-        public virtual ToolPart[] GetToolParts() { return new ToolPart[] { new WebPartToolPart() }; }
+        public virtual ToolPart[] GetToolParts() { return new ToolPart[] { new WebPartToolPart(), new CustomPropertyToolPart() }; }
 
         protected virtual void RenderWebPart(HtmlTextWriter output) { }
 
@@ -145,7 +145,10 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
         public WebPartToolPart() { Title = "Advanced"; }
     }
 
-    /// <summary>Plain inputs for the selected part's stored, browsable properties.</summary>
+    /// <summary>
+    /// Plain inputs for the selected part's stored, browsable properties; a typed value that
+    /// doesn't convert to its property's type fails validation, so nothing is applied.
+    /// </summary>
     public class CustomPropertyToolPart : ToolPart
     {
         private readonly Dictionary<PropertyInfo, Control> inputs = new Dictionary<PropertyInfo, Control>();
@@ -160,7 +163,8 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
                 var browsable = (BrowsableAttribute)Attribute.GetCustomAttribute(property, typeof(BrowsableAttribute));
                 if (browsable == null || !browsable.Browsable) continue;
                 var name = (FriendlyNameAttribute)Attribute.GetCustomAttribute(property, typeof(FriendlyNameAttribute));
-                Controls.Add(new LiteralControl("<div>" + HttpUtility.HtmlEncode(name != null ? name.FriendlyName : property.Name) + " "));
+                string label = HttpUtility.HtmlEncode(name != null ? name.FriendlyName : property.Name);
+                Controls.Add(new LiteralControl("<div>" + label + " "));
                 object value = property.GetValue(part, null);
                 Control input;
                 if (property.PropertyType == typeof(bool))
@@ -176,6 +180,17 @@ function MSOTlPn_ShowToolPane(view, id) { document.getElementById('MSOTlPn_Selec
                     input = new TextBox { ID = property.Name, Text = Convert.ToString(value) };
                 inputs[property] = input;
                 Controls.Add(input);
+                if (input is TextBox)
+                {
+                    var check = new CustomValidator { ErrorMessage = label + " : this value is not valid" };
+                    TypeConverter converter = TypeDescriptor.GetConverter(property.PropertyType);
+                    check.ServerValidate += delegate(object source, ServerValidateEventArgs args)
+                    {
+                        try { converter.ConvertFromInvariantString(((TextBox)input).Text); }
+                        catch (Exception) { args.IsValid = false; }
+                    };
+                    Controls.Add(check);
+                }
                 Controls.Add(new LiteralControl("</div>"));
             }
         }
@@ -290,7 +305,7 @@ namespace Microsoft.SharePoint.WebPartPages.Communication
     /// <summary>
     /// A cell connection from a page's text box to a consumer part, wired as SharePoint does once
     /// the page has loaded: EnsureInterfaces, PartCommunicationConnect, PartCommunicationInit,
-    /// then CellReady with the box's text.
+    /// then CellReady with the box's text, or with no cell (null) while the box is empty.
     /// </summary>
     public class SPWebPartConnection : Control
     {
@@ -307,7 +322,7 @@ namespace Microsoft.SharePoint.WebPartPages.Communication
                 consumer.PartCommunicationConnect(consumer.CellConsumerInterface, null, "CellProvider_WPQ_", consumer.CanRunAt());
                 consumer.PartCommunicationInit();
                 consumer.GetInitEventArgs(consumer.CellConsumerInterface);
-                ((ICellConsumer)consumer).CellReady(this, new CellReadyEventArgs { Cell = provided });
+                ((ICellConsumer)consumer).CellReady(this, new CellReadyEventArgs { Cell = provided == "" ? null : provided });
             };
             base.OnInit(e);
         }
