@@ -415,8 +415,6 @@ namespace Obsatra.WP
                     string sName = str[1];
                     string sPathFolder = str[2];
 
-                    displayError("sPathFolder", sPathFolder);
-
                     SPFolder ofolder;
                     ofolder = GetSPFolderByPath(sPathFolder);
                     FillThisFolderWithItems(Item, ofolder);
@@ -474,8 +472,9 @@ namespace Obsatra.WP
             else
                 Root.Text = String.Format("{0} ({1})", docLib.Title, docLib.Items.Count);
             Root.Image = docLib.ImageUrl;
-            Root.Value = eTypeItem.Root.ToString();
-            Root.Open = true;
+            Root.Value = eTypeItem.Root.ToString() + ":" + docLib.RootFolder.Name + ":" + docLib.RootFolder.Url;
+            Root.LoadOnExpand = true;
+            Root.Open = depthopenfolder != 0;
 
             if (viewID != string.Empty)
             {
@@ -607,7 +606,7 @@ namespace Obsatra.WP
 
                         FunkeLab.MyTreeViewItem child = new FunkeLab.MyTreeViewItem();
                         child.Value = eTypeItem.File.ToString() + "/" + file.Name;
-                        if (!hideExtension)
+                        if (!hideExtension || file.Name.LastIndexOf(".") < 0)
                             child.Text = this.Context.Server.HtmlDecode(String.Format("{0}", file.Name));
                         else
                             child.Text = this.Context.Server.HtmlDecode(String.Format("{0}", file.Name.Substring(0, file.Name.LastIndexOf("."))));
@@ -654,7 +653,7 @@ namespace Obsatra.WP
                             SPFile file = item.File;
                             FunkeLab.MyTreeViewItem child = new FunkeLab.MyTreeViewItem();
                             child.Value = eTypeItem.File.ToString() + "/" + file.Name;
-                            if (!hideExtension)
+                            if (!hideExtension || file.Name.LastIndexOf(".") < 0)
                                 child.Text = this.Context.Server.HtmlDecode(String.Format("{0}", file.Name));
                             else
                                 child.Text = this.Context.Server.HtmlDecode(String.Format("{0}", file.Name.Substring(0, file.Name.LastIndexOf("."))));
@@ -989,9 +988,8 @@ namespace Obsatra.WP
                                     oTreeItemSub.Image = this.ClassResourcePath + "\\folderopen.gif";
 
                                     iPosRootFolder++;
+                                    ExecFolderOpen(oTreeItemSub);
                                 }
-
-                                ExecFolderOpen(oTreeItemSub);
                             }
 
 
@@ -1002,6 +1000,8 @@ namespace Obsatra.WP
                 else
                     ExecFolderdepth(oTreeItem, 0);
             }
+            else
+                ExecFolderdepth(oTreeItem, 0);
         }
 
         /// <summary>

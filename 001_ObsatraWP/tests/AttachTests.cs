@@ -11,9 +11,10 @@ public class AttachTests
         var page = new BrowserPage("/Default.aspx").Submit(new() { ["MSOTlPn_SelectedWpId"] = id });
         string attach = page.FieldOf("Attach to a list view web part");
         page.Submit(new() { [attach] = "on", ["__EVENTTARGET"] = attach });
-        string tree = BrowserTests.Apply(page, id, new() { ["SharedDocumentsView"] = "SharedDocumentsView" }).Part(heading);
+        string tree = BrowserTests.Apply(page, id, new() { ["SharedDocumentsView"] = "SharedDocumentsView", ["ToolPane$ctl00$txtbDepth"] = "2" }).Part(heading);
         Assert.Contains("<a href=\"javascript:return false;\" onclick=\"javascript:ClearSearchTerm(&#39;" + View + "&#39;);javascript:SubmitFormPost(&#39;"
             + BrowserPage.Site + "/Default.aspx?RootFolder=%2fShared+Documents%2fProjects&amp;View=%7b" + View + "%7d&#39;);javascript:return false;\">Projects", tree);
+        Assert.Contains(">Alpha", page.Submit().Part(heading));
 
         tree = page.Submit(action: BrowserPage.Site + "/Default.aspx?RootFolder=%2fShared+Documents%2fProjects%2fAlpha&View=%7b" + View + "%7d").Part(heading);
         Assert.Contains(">Drafts", tree);

@@ -38,11 +38,13 @@ public class BrowserTests
         Assert.DoesNotContain("Forms", tree);
     }
 
-    [Fact]
-    public void HideCountHideExtensionAndDepthOne()
+    [Theory]
+    [InlineData("DocBrowser", Browser)]
+    [InlineData("DocBrowserDyn", Dynamic)]
+    public void HideCountHideExtensionAndDepthOne(string id, string heading)
     {
-        string tree = Apply(new BrowserPage("/Default.aspx"), "DocBrowser",
-            new() { ["Hide the file count"] = "on", ["Hide file extensions"] = "on", ["ToolPane$ctl00$txtbDepth"] = "1" }).Part(Browser);
+        string tree = Apply(new BrowserPage("/Default.aspx"), id,
+            new() { ["Hide the file count"] = "on", ["Hide file extensions"] = "on", ["ToolPane$ctl00$txtbDepth"] = "1" }).Part(heading);
         Assert.Contains(">Shared Documents</a>", tree);
         Assert.Contains(">Projects</a>", tree);
         Assert.Contains(">readme</a>", tree);
@@ -89,6 +91,18 @@ public class BrowserTests
         Assert.DoesNotContain("Alpha", page.Part(Dynamic));
         page.PostBack("DocBrowserDyn$ctl00", "0_0");
         Assert.Single(System.Text.RegularExpressions.Regex.Matches(page.Part(Dynamic), ">Alpha"));
+    }
+
+    [Fact]
+    public void DynamicTreeAtDepthZeroLoadsTheRootWhenOpened()
+    {
+        var page = Apply(new BrowserPage("/Default.aspx"), "DocBrowserDyn", new() { ["ToolPane$ctl00$txtbDepth"] = "0" });
+        Assert.Contains("alt=\"+\" /></a><img border=\"0\" src=\"/_layouts/images/itdl.gif\" /><a href=\"#\">Shared Documents (6)</a>", page.Part(Dynamic));
+        Assert.DoesNotContain("Projects", page.Part(Dynamic));
+
+        page.PostBack("DocBrowserDyn$ctl00", "0");
+        Assert.Contains(">Projects (3)</a>", page.Part(Dynamic));
+        Assert.DoesNotContain("Error", page.Part(Dynamic));
     }
 
     [Fact]
