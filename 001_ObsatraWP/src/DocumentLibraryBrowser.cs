@@ -677,8 +677,8 @@ namespace Obsatra.WP
                                         child.Open=true;
                                     child.Image=this.ClassResourcePath+"\\folderopen.gif";
                                     this.iPosRootFolder++;
+                                    this.ExecFolderOpen(child);
                                 }
-                                this.ExecFolderOpen(child);
                             }
                         }
                     }
@@ -739,7 +739,7 @@ namespace Obsatra.WP
 
             string sUrlDocLib = this.Context.Request.Url.ToString();
             if (sUrlDocLib.IndexOf("?") != -1)
-                sUrlDocLib = sUrlDocLib.Replace(this.Context.Request.Url.Query,"");
+                sUrlDocLib = sUrlDocLib.Substring(0, sUrlDocLib.IndexOf("?"));
 
             squery += "javascript:SubmitFormPost('"+sUrlDocLib+"?"+squrlp+"');javascript:return false;";
                 
