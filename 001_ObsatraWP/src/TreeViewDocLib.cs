@@ -336,8 +336,6 @@ namespace Obsatra.WP
                                     oitem.Text = this.Context.Server.HtmlEncode(string.Format("{0}", ofile.Name.Substring(0, extensionPos)));
                                 oitem.Image = "/_layouts/images/" + ofile.IconUrl;
 
-                                this.Context.Response.Write("<BR>CurrentWeb.Url : " + this.Context.Server.HtmlEncode(CurrentWeb.Url));
-                                this.Context.Response.Write("<BR>ofile.ServerRelativeUrl : " + this.Context.Server.HtmlEncode(ofile.ServerRelativeUrl));
                                 oitem.Link = ofile.ServerRelativeUrl;
                                 oitem.TargetFrame = targetName;
                                 pFolder.Items.Add(oitem);

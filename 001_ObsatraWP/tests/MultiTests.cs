@@ -18,8 +18,10 @@ public class MultiTests
     [Fact]
     public void OneTreePerDocumentLibraryOfTheLocalWeb()
     {
-        string part = new BrowserPage("/Multi.aspx").Part(Multi);
+        var page = new BrowserPage("/Multi.aspx");
+        string part = page.Part(Multi);
         Assert.Equal(new[] { "Expense Forms", "Old Reports", "Pictures", "Shared Documents" }, Titles(part));
+        Assert.DoesNotContain("ServerRelativeUrl", page.Html);
         Assert.Single(Regex.Matches(part, "<tr>"));
         Assert.Contains("<a href=\"/Pictures/team.jpg\" target=\"_blank\">team.jpg</a>", part);
     }
