@@ -75,9 +75,8 @@ namespace Obsatra.WP
                 if (strDepthOpenFolder != string.Empty) part.DepthOpenFolder = Convert.ToInt32(strDepthOpenFolder);
                 part.AttachWPDocLib = this.chkAttachDocLib.Checked;
 
-                // "-1" is the value of the "Please select" entry, so choosing it clears the link.
-                // The "No Doc Lib webpart" placeholder does not use "-1" and so passes its own
-                // text through.
+                // "-1" is the value of the "Please select" and "No Doc Lib webpart" entries, so
+                // choosing one clears the link.
                 if (chkAttachDocLib.Checked && this.ddlAttachDocLib.SelectedItem.Value != "-1") part.IdWPDocLib = this.ddlAttachDocLib.SelectedValue;
                 else part.IdWPDocLib = "";
 
@@ -519,7 +518,7 @@ namespace Obsatra.WP
                     foreach (ListItem l4 in li.ToArray(typeof(ListItem)))
                         ddlDocLibView.Items.Add(l4);
                 }
-                else ddlDocLibView.Items.Add("No Doc Lib view ...");
+                else ddlDocLibView.Items.Add(new ListItem("No Doc Lib view ...", string.Empty));
             }
             catch (Exception ex)
             {
@@ -582,7 +581,7 @@ namespace Obsatra.WP
                     // link.
                     this.ddlAttachDocLib.Items.Insert(0, new ListItem("Please select a WP if you want to attach", "-1"));
                 }
-                else ddlAttachDocLib.Items.Add("No Doc Lib webpart to attach ...");
+                else ddlAttachDocLib.Items.Add(new ListItem("No Doc Lib webpart to attach ...", "-1"));
             }
             catch (Exception ex)
             {
