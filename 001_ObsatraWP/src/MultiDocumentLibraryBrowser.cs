@@ -258,7 +258,7 @@ namespace Obsatra.WP
 
 		[
 		WebPartStorage(Storage.Shared),
-		DefaultValue(""),
+		DefaultValue("_blank"),
 		Browsable(true),
 		System.ComponentModel.Category("Treeview parameters"),
 		FriendlyName("Target for file/folder"),
@@ -426,6 +426,9 @@ namespace Obsatra.WP
                     {
                         SPSite site = new SPSite(urlWeb);
                         web = site.OpenWeb();
+                        // The site and its web serve the whole request: both are released when the part unloads.
+                        SPWeb siteWeb = web;
+                        Unload += delegate { siteWeb.Dispose(); site.Dispose(); };
                     }
                     catch (Exception ex)
                     {

@@ -21,7 +21,7 @@ namespace Microsoft.SharePoint
     /// A site collection opened at a web's URL, or at a page's URL for the deepest web that holds
     /// it; an unknown URL throws.
     /// </summary>
-    public class SPSite
+    public class SPSite : IDisposable
     {
         private readonly XElement webElement;
         private readonly string webUrl;
@@ -52,9 +52,12 @@ namespace Microsoft.SharePoint
         {
             return new SPWeb(this, webElement, webUrl);
         }
+
+        /// <summary>Nothing is held open here: the content is read anew for each site.</summary>
+        public void Dispose() { }
     }
 
-    public class SPWeb
+    public class SPWeb : IDisposable
     {
         public SPSite Site { get; private set; }
         public string Url { get; private set; }
@@ -69,6 +72,8 @@ namespace Microsoft.SharePoint
             ServerRelativeUrl = ((string)web.Attribute("Url")).TrimEnd('/');
             Lists = new SPListCollection(web.Elements("List").Select(l => (string)l.Attribute("Template") == "GenericList" ? new SPList(this, l) : new SPDocumentLibrary(this, l)).ToList());
         }
+
+        public void Dispose() { }
 
         /// <summary>The web parts on the current page.</summary>
         public SPWebPartCollection GetWebPartCollection(string strUrl, Storage storage)
