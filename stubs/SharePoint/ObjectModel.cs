@@ -243,7 +243,6 @@ namespace Microsoft.SharePoint
             }
         }
 
-        public void CopyTo(Array array, int index) { ((ICollection)folders).CopyTo(array, index); }
         public IEnumerator GetEnumerator() { return folders.GetEnumerator(); }
     }
 
