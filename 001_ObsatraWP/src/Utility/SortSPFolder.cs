@@ -33,15 +33,11 @@ namespace Obsatra.WP.Utility
         }
         #region IComparer Members
 
-        /// <summary>
-        /// The swapped local names are harmless here. The comparison is still x before y, in
-        /// culture-aware, case-sensitive ascending name order.
-        /// </summary>
         public int Compare(object x, object y)
         {
-            SPFolder yFolder = (SPFolder)x;
-            SPFolder xFolder = (SPFolder)y;
-            return String.Compare(yFolder.Name, xFolder.Name);
+            SPFolder xFolder = (SPFolder)x;
+            SPFolder yFolder = (SPFolder)y;
+            return String.Compare(xFolder.Name, yFolder.Name);
         }
         #endregion
     }
