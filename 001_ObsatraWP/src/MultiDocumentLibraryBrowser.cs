@@ -38,15 +38,15 @@ namespace Obsatra.WP
 		private DataList DtRender = new DataList();
 		
 		private SPWeb web = null;
-		private string _website = "local";
-		private string _queryParam = "UrlWSSdoc";
-		private int repeatCol = 4;  // number of colomn
+		private string _website = cwebsite;
+		private string _queryParam = cqueryParam;
+		private int repeatCol = cRepeatCol;  // number of colomn
 		private RepeatDirection repeatDir  = RepeatDirection.Horizontal;
 		private bool hideFiles = false;
 		private bool hideCount = false;
 		private bool hideExtension = false;
 		private bool openfolderDocLib = false;
-		private int depthopenfolder = 1;
+		private int depthopenfolder = cDepthopenfolder;
 		private string targetName = "_blank";
 		private string listToInclude = string.Empty;
 		private string listToExclude  = string.Empty;
