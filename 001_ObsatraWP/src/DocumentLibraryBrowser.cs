@@ -496,15 +496,15 @@ namespace Obsatra.WP
         }
 
 
-        private void StartTreeView(MyTreeViewItem pRoot, object pListDoc, SPFolder pfolder)
+        private void StartTreeView(MyTreeViewItem pRoot, SPList pListDoc, SPFolder pfolder)
         {
             try
             {
                 if (this.hideCount)
-                    pRoot.Text=string.Format("{0}",((SPList)pListDoc).Title);
+                    pRoot.Text=string.Format("{0}",pListDoc.Title);
                 else
-                    pRoot.Text=string.Format("{0} ({1})",((SPList)pListDoc).Title,((SPList)pListDoc).Items.Count);
-                pRoot.Image  = ((SPList)pListDoc).ImageUrl;
+                    pRoot.Text=string.Format("{0} ({1})",pListDoc.Title,pListDoc.Items.Count);
+                pRoot.Image  = pListDoc.ImageUrl;
                 pRoot.Value=DocumentLibraryBrowser.eTypeItem.Root.ToString();
                 pRoot.Open=true;
                 // init du lien de connection au explorer view
@@ -657,7 +657,6 @@ namespace Obsatra.WP
             // si on vient de l'url on ouvre les dossier en fonction du rootfolder
             if (this.Context.Request["RootFolder"] != null && this.Context.Request["View"] != null)
             {
-                string sRootFolder = this.Context.Request["RootFolder"];
                 string sviewguid = this.Context.Request["View"];
                 sviewguid = sviewguid.Substring(1,sviewguid.Length-2);
                 if (sviewguid == this.viewID)

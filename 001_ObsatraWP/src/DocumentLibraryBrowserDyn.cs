@@ -397,7 +397,6 @@ namespace Obsatra.WP
                 {
                     InitDataFromDocLib();
                     string[] str = Item.Value.Split(':');
-                    string sName = str[1];
                     string sPathFolder = str[2];
 
                     SPFolder ofolder;
@@ -412,7 +411,6 @@ namespace Obsatra.WP
                 {
                     InitDataFromDocLib();
                     string[] str = Item.Value.Split(':');
-                    string sName = str[1];
                     string sPathFolder = str[2];
 
                     SPFolder ofolder;
@@ -543,7 +541,6 @@ namespace Obsatra.WP
                     if (oTreeItemSub.Value.StartsWith(eTypeItem.Folder.ToString()))
                     {
                         string[] str = oTreeItemSub.Value.Split(':');
-                        string sName = str[1];
                         string sPathFolder = str[2];
 
                         SPFolder ofolder = GetSPFolderByPath(sPathFolder);
@@ -953,7 +950,6 @@ namespace Obsatra.WP
         {
             if (Context.Request["RootFolder"] != null && Context.Request["View"] != null)
             {
-                string RootFolder = Context.Request["RootFolder"];
                 string view = Context.Request["View"];
                 // remove the char '{' and '}'
                 view = view.Substring(1, view.Length - 2);
@@ -976,7 +972,6 @@ namespace Obsatra.WP
                                     {
                                         InitDataFromDocLib();
                                         string[] strChilds = oTreeItemSub.Value.Split(':');
-                                        string sChildName = strChilds[1];
                                         string sPathFolder = strChilds[2];
 
                                         SPFolder ofolder = GetSPFolderByPath(sPathFolder);

@@ -357,7 +357,7 @@ namespace Obsatra.WP
         {
             try
             {
-                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart; ;
+                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart;
                 SPWeb mySPWeb = SPControl.GetContextWeb(this.Context);
 
                     // Uses the library currently chosen in ddlDocLib, so that list must already be
@@ -375,7 +375,7 @@ namespace Obsatra.WP
         {
             try
             {
-                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart; ;
+                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart;
                 SPWeb mySPWeb = SPControl.GetContextWeb(this.Context);
 
                 if (ddlDocLibView.Items.Count == 0) FillddlDocLibView(ddlDocLib.SelectedValue);
@@ -446,7 +446,7 @@ namespace Obsatra.WP
         {
             try
             {
-                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart; ;
+                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart;
                 SPWeb mySPWeb = SPControl.GetContextWeb(this.Context);
                 SPList l = mySPWeb.Lists[pSelectDocLib];
 
@@ -470,7 +470,7 @@ namespace Obsatra.WP
                             DefaultView = strID;
                         }
 
-                        ListItem itemTodrop = new ListItem(strTitle, strID.ToString());
+                        ListItem itemTodrop = new ListItem(strTitle, strID);
                         li.Add(itemTodrop);
                     }
                 }
@@ -482,7 +482,7 @@ namespace Obsatra.WP
                     bool TryToChange = false;
                     foreach (ListItem l2 in li.ToArray(typeof(ListItem)))
                     {
-                        if (l2.Value.ToString().ToLower().Equals(part.DocLibViewId.ToLower()))
+                        if (l2.Value.ToLower().Equals(part.DocLibViewId.ToLower()))
                         {
                             l2.Selected = true;
                             TryToChange = true;
@@ -493,7 +493,7 @@ namespace Obsatra.WP
                         foreach (ListItem l2 in li.ToArray(typeof(ListItem)))
                         {
 
-                            if (l2.Value.ToString().ToLower().Equals(DefaultView.ToLower()))
+                            if (l2.Value.ToLower().Equals(DefaultView.ToLower()))
                             {
                                 l2.Selected = true;
                             }
@@ -504,7 +504,7 @@ namespace Obsatra.WP
                 {
                     foreach (ListItem l2 in li.ToArray(typeof(ListItem)))
                     {
-                        if (l2.Value.ToString().ToLower().Equals(DefaultView.ToLower()))
+                        if (l2.Value.ToLower().Equals(DefaultView.ToLower()))
                         {
                             l2.Selected = true;
                         }
@@ -533,7 +533,7 @@ namespace Obsatra.WP
         {
             try
             {
-                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart; ;
+                IDocumentLibraryBrowser part = (IDocumentLibraryBrowser)base.ParentToolPane.SelectedWebPart;
                 SPWeb mySPWeb = SPControl.GetContextWeb(this.Context);
                 ddlAttachDocLib.Items.Clear();
 

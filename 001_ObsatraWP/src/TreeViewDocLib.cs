@@ -166,7 +166,6 @@ namespace Obsatra.WP
                 {
                     InitDataFromDocLib();
                     string[] temp = Item.Value.Split(':');
-                    string label = temp[1];
                     string value = temp[2];
                     SPFolder oFld = GetSPFolderByPath(value);
                     FillThisFolderWithItems(Item, oFld);
@@ -180,7 +179,6 @@ namespace Obsatra.WP
                 {
                     InitDataFromDocLib();
                     string[] temp = Item.Value.Split(':');
-                    string label = temp[1];
                     string value = temp[2];
                     SPFolder oFld = GetSPFolderByPath(value);
                     FillThisFolderWithItems(Item, oFld);
@@ -435,7 +433,6 @@ namespace Obsatra.WP
                     if (item.Value.StartsWith(eTypeItem.Folder.ToString()))
                     {
                         string[] temp = item.Value.Split(':');
-                        string label = temp[1];
                         string value = temp[2];
 
                         SPFolder oFld = GetSPFolderByPath(value);
